@@ -1,0 +1,100 @@
+Public Class TestesBiblioteca
+    Inherits ComForm1
+
+    <Fact>
+    Public Sub Inicio_MyApplicationAbreForm1ComAsVersoes()
+        Dim log As String = "", arquivo As String = ""
+        Dim t As New Timer With {.Interval = 300, .Enabled = True}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               log = f.memLog.Text
+                               arquivo = f.txtArquivo.Text
+                               For Each aberto As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                   aberto.Close()
+                               Next
+                           End Sub
+        VB0404GSM.My.MyProject.Application.Run(New String() {})
+        Dim versao As String = GetType(AxvoicerlibLib.Axvoicerlib).Assembly.GetName().Version.ToString()
+        Assert.Contains("(OnFormLoad) - Versao Lib DLL:" & versao, log)
+        Assert.Contains("(OnFormLoad) - Versao Lib OCX:" & versao, log)
+        Assert.Equal(AppDomain.CurrentDomain.BaseDirectory & "teste.wav", arquivo)
+    End Sub
+
+    <Fact>
+    Public Sub IniciaVoicerLib_SegundaVezJaIniciada()
+        f.Show()
+        Clica(f.btnIniciaVoicerlib)
+        Clica(f.btnIniciaVoicerlib)
+        Assert.Matches("VoicerLib ok - Sucesso\r?\n.*VoicerLib ok - VoicerLib ja iniciada", Log(0))
+    End Sub
+
+    <Fact>
+    Public Sub FinalizaVoicerLib_PeloBotaoEAoFechar()
+        Prepara()
+        Clica(f.btnFinalizaVoicerlib)
+        Clica(f.btnFinalizaVoicerlib)
+        Assert.Matches("ShutdownVoicerLib - Sucesso\r?\n.*ShutdownVoicerLib - VoicerLib nao iniciada", Log(0))
+        Clica(f.btnIniciaVoicerlib)
+        Dim vlib As AxvoicerlibLib.Axvoicerlib = f.vlib
+        f.Close()
+        Assert.False(vlib.DriverEnabled)
+    End Sub
+
+    <Fact>
+    Public Sub CriaThread_PortaComSimFicaProntaESemSimNao()
+        Prepara("4")
+        For porta As Integer = 1 To 3
+            Assert.Matches("Inseriu SIM Card\r?\n.*\(OnGSMReady\) - Porta OK", Log(porta))
+        Next
+        Assert.Contains("(OnGSMSIM) - Retirou SIM Card", Log(4))
+        Clica(f.btnRestartar, "4")
+        Assert.Contains("(btnRestartar_Click)- Evento OnGSMReady nao ok para a porta especificada", Log(4))
+    End Sub
+
+    <Fact>
+    Public Sub DestroiThread_CadaPortaESegundaVezDaErro()
+        Prepara()
+        Clica(f.btnDestroiThread)
+        For porta As Integer = 1 To 4
+            Assert.Contains("DestroyGSMThread - Sucesso", Log(porta))
+        Next
+        Clica(f.btnDestroiThread)
+        Assert.Contains("DestroyCallProgress - Call progress nao criado", Log(1))
+    End Sub
+
+    <Fact>
+    Public Sub LeiaMe_VemAoLadoDoExe()
+        ' O Leia Me abre o LeiaMe.txt da pasta do programa
+        Dim pasta As String = IO.Path.GetDirectoryName(New Uri(GetType(VB0404GSM.Form1).Assembly.CodeBase).LocalPath)
+        Assert.Contains("Inicia VoicerLib", IO.File.ReadAllText(IO.Path.Combine(pasta, "LeiaMe.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LimpaLog_EsvaziaOLog()
+        f.Show()
+        Clica(f.btnLimpaLog)
+        Assert.Equal("", f.memLog.Text)
+    End Sub
+
+    <Fact>
+    Public Sub Depuracao_DesligadaNaoMostraOnGSMMessage()
+        Prepara()
+        Clica(f.btnSignal, "1")
+        Assert.DoesNotContain("OnGSMMessage", f.memLog.Text)
+    End Sub
+
+    <Fact>
+    Public Sub EnganosQueOCodigoVerifica()
+        f.Show()
+        Clica(f.btnCriaThread)
+        Assert.DoesNotContain("(Porta", f.memLog.Text)
+        Clica(f.btnIniciaVoicerlib)
+        Disca("1", "2")
+        Assert.Contains("(btnDiscar_Click) - Evento OnGSMReady nao OK para a porta especificada", Log(1))
+        Clica(f.btnCriaThread)
+        Envia("1", "", "oi")
+        Envia("1", "2", "")
+        Assert.Matches("Insira um numero\r?\n.*Insira uma mensagem", Log(1))
+        Assert.True(f.btnEnviarSMS.Enabled)
+    End Sub
+End Class
