@@ -689,6 +689,7 @@ Public Class Form1
         Dim sRet As String = " "
         Dim pRet As IntPtr
         pRet = AllocHGlobal(300)
+        WriteByte(pRet, 0) ' GSMListSMS nao escreve no buffer: os indices chegam em vlib_OnGSMReturnOK
         ' The buffer is allocated before the ready check, so the early exit frees it as well.
         If nFlagReady(Convert.ToInt16(txtPorta.Text)) = 0 Then
             MostraStatus(Convert.ToInt16(txtPorta.Text), "(btnListaSMS_Click) - Evento OnGSMReady nao OK para a porta especificada")

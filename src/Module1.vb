@@ -11,6 +11,8 @@ Module Module1
 
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: informação e porta serial
     Public Sub MostraStatus(ByVal nPorta As Short, ByVal sMess As String)
+        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
+        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
         Dim sCompleto As String
 
         ' A port of zero or less leaves out the port part; port 3 adds "(Porta 3)" after the time.
@@ -30,6 +32,8 @@ Module Module1
 
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: codigo de retorno, porta serial e mensagem
     Public Sub MostraRetorno(ByVal nPorta As Short, ByVal nRet As Integer, ByVal sTitulo As String)
+        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
+        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
         Dim sCompleto, sRetInfo As String
         Dim BufRet As IntPtr
 
@@ -63,6 +67,8 @@ Module Module1
 
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: codigo de retorno, porta serial e mensagem
     Public Sub MostraRetornoGSM(ByVal nPorta As Short, ByVal nRet As Integer, ByVal sTitulo As String)
+        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
+        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
         Dim sCompleto, sRetInfo As String
         Dim BufRet As IntPtr
 

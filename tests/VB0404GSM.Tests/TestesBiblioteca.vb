@@ -77,6 +77,25 @@ Public Class TestesBiblioteca
     End Sub
 
     <Fact>
+    Public Sub FiltrarPelaPorta_SoAPortaEAsLinhasSemPorta()
+        Prepara()
+        f.txtPortaFiltro.Text = "2"
+        f.memLog.Clear()
+        For Each porta As String In {"1", "2"}
+            Clica(f.btnRestartar, porta)
+            Clica(f.btnDesligaTodas, porta)
+            Envia(porta, "x", "oi")
+        Next
+        Clica(f.btnFinalizaVoicerlib)
+        Assert.Equal("", Log(1))
+        Assert.Matches("Porta OK\r?\n.*GSMCallControl - .*\r?\n.*GSMSendSMS - Numero invalido", Log(2))
+        Assert.Contains("ShutdownVoicerLib - Sucesso", Log(0))
+        f.txtPortaFiltro.Text = ""
+        Clica(f.btnDesligaTodas, "1")
+        Assert.Contains("GSMCallControl - VoicerLib nao iniciada", Log(1))
+    End Sub
+
+    <Fact>
     Public Sub Depuracao_DesligadaNaoMostraOnGSMMessage()
         Prepara()
         Clica(f.btnSignal, "1")
