@@ -161,10 +161,7 @@ Public Class Axvoicerlib
 
     ' Parametro 1 e a restricao de BINA como no AT+CLIR (1 esconde o numero, 0 e 2 mostram); os outros so ficam guardados
     Public Function ConfigGSMThread(ByVal port As Short, ByVal param As Short, ByVal value As Short) As Short
-        Dim Ret As Short
-        Dim p As Porta = Abre(port, Ret)
-        If p IsNot Nothing Then p.Config(param) = value
-        Return Ret
+        Return Guarda(port, Sub(p) p.Config(param) = value)
     End Function
 
     Public Function CreateGSMThread(ByVal port As Short) As Short
@@ -239,24 +236,15 @@ Public Class Axvoicerlib
     End Function
 
     Public Function SetRecordFormat(ByVal port As Short, ByVal format As Short) As Short
-        Dim Ret As Short
-        Dim p As Porta = Abre(port, Ret)
-        If p IsNot Nothing Then p.FormatoGravacao = format
-        Return Ret
+        Return Guarda(port, Sub(p) p.FormatoGravacao = format)
     End Function
 
     Public Function SetPlayFormat(ByVal port As Short, ByVal format As Short) As Short
-        Dim Ret As Short
-        Dim p As Porta = Abre(port, Ret)
-        If p IsNot Nothing Then p.FormatoReproducao = format
-        Return Ret
+        Return Guarda(port, Sub(p) p.FormatoReproducao = format)
     End Function
 
     Public Function EnableInputBuffer(ByVal port As Short, ByVal value As Short) As Short
-        Dim Ret As Short
-        Dim p As Porta = Abre(port, Ret)
-        If p IsNot Nothing Then p.BufferEntrada = value
-        Return Ret
+        Return Guarda(port, Sub(p) p.BufferEntrada = value)
     End Function
 
     Public Function DisableInputBuffer(ByVal port As Short) As Short
@@ -534,6 +522,14 @@ Public Class Axvoicerlib
             Return Portas(port)
         End If
         Return Nothing
+    End Function
+
+    ' Guarda um valor na porta (erro antes de iniciar ou numa porta invalida)
+    Private Function Guarda(ByVal port As Short, ByVal acao As Action(Of Porta)) As Short
+        Dim Ret As Short
+        Dim p As Porta = Abre(port, Ret)
+        If p IsNot Nothing Then acao(p)
+        Return Ret
     End Function
 
     Private Function ComThread(ByVal port As Short, ByRef Ret As Short) As Porta
