@@ -179,9 +179,7 @@ Public Class Axvoicerlib
         Dim Ret As Short
         Dim p As Porta = ComThread(port, Ret)
         If p Is Nothing Then Return Ret
-        For Each outro As String In Partes(p, True)
-            Encerra(p, outro)
-        Next
+        EncerraLigacoes(p, True)
         p.Thread = False
         p.Pronta = False
         Return Erro.Sucesso
@@ -301,9 +299,7 @@ Public Class Axvoicerlib
         Dim Ret As Short
         Dim p As Porta = AbreGSM(port, Comando.Desligar, "ATH", Ret)
         If p Is Nothing Then Return Ret
-        For Each outro As String In Partes(p, False)
-            Encerra(p, outro)
-        Next
+        EncerraLigacoes(p, False)
         Return Erro.Sucesso
     End Function
 
@@ -314,11 +310,7 @@ Public Class Axvoicerlib
         If p Is Nothing Then Return Ret
         Select Case op
             Case 1
-                Dim todas As List(Of String) = Partes(p, True)
-                If todas.Count = 0 Then Return Falha(p, Erro.SemLigacao)
-                For Each outro As String In todas
-                    Encerra(p, outro)
-                Next
+                If Not EncerraLigacoes(p, True) Then Return Falha(p, Erro.SemLigacao)
             Case 2
                 If p.Ativas.Count = 0 Then Return Falha(p, Erro.SemLigacao)
                 p.EmEspera.AddRange(p.Ativas)
@@ -619,6 +611,15 @@ Public Class Axvoicerlib
         Solta(q, p.Numero)
         Ocupado(q)
     End Sub
+
+    ' Encerra as ligacoes da porta (as de Partes); diz se havia alguma
+    Private Function EncerraLigacoes(ByVal p As Porta, ByVal todas As Boolean) As Boolean
+        Dim outros As List(Of String) = Partes(p, todas)
+        For Each outro As String In outros
+            Encerra(p, outro)
+        Next
+        Return outros.Count > 0
+    End Function
 
     Private Shared Sub Solta(ByVal p As Porta, ByVal outro As String)
         p.Ativas.Remove(outro)
