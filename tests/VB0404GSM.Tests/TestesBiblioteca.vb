@@ -63,10 +63,35 @@ Public Class TestesBiblioteca
     End Sub
 
     <Fact>
-    Public Sub LeiaMe_VemAoLadoDoExe()
-        ' O Leia Me abre o LeiaMe.txt da pasta do programa
-        Dim pasta As String = IO.Path.GetDirectoryName(New Uri(GetType(VB0404GSM.Form1).Assembly.CodeBase).LocalPath)
-        Assert.Contains("Inicia VoicerLib", IO.File.ReadAllText(IO.Path.Combine(pasta, "LeiaMe.txt")))
+    Public Sub LeiaMe_AbreOLeiaMeDoProgramaPeloXdgOpen()
+        ' Um xdg-open falso, primeiro no PATH, anota o arquivo que recebe
+        Dim pasta As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(pasta)
+        Dim anotado As String = IO.Path.Combine(pasta, "aberto")
+        IO.File.WriteAllText(IO.Path.Combine(pasta, "xdg-open"), "#!/bin/sh" & vbLf & "printf '%s' ""$1"" > '" & anotado & "'" & vbLf)
+        Diagnostics.Process.Start("chmod", "+x " & IO.Path.Combine(pasta, "xdg-open")).WaitForExit()
+        Dim path As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", pasta & IO.Path.PathSeparator & path)
+        ' Sob o xunit a pasta base do dominio nao termina em "/", como termina quando o programa roda no Mono
+        Dim dominio As AppDomainSetup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
+        Dim base As String = dominio.ApplicationBase
+        dominio.ApplicationBase = base.TrimEnd("/"c) & "/"
+        Try
+            f.Show()
+            Clica(f.btnLeiaMe)
+            For i As Integer = 1 To 250
+                If IO.File.Exists(anotado) AndAlso IO.File.ReadAllText(anotado) <> "" Then Exit For
+                Bombeia()
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+            dominio.ApplicationBase = base
+        End Try
+        Dim leiaMe As String = IO.File.ReadAllText(anotado)
+        Assert.Equal(IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(VB0404GSM.Form1).Assembly.CodeBase).LocalPath), "LeiaMe.txt"), leiaMe)
+        Assert.Contains("Inicia VoicerLib", IO.File.ReadAllText(leiaMe))
+        Assert.True(f.Visible)
+        IO.Directory.Delete(pasta, True)
     End Sub
 
     <Fact>
