@@ -9,10 +9,14 @@ Module Module1
     ' voz da Voicer e necessitamos de atualizar informações assim que estas ocorram, pois a execução é paralela.
     ' Se utilizassemos a DLL nativa da Voicer, nao seria necessária a utilização deste módulo.
 
+    ' Com uma porta em Filtrar pela porta, so entram no log as linhas dessa porta e as sem porta
+    Private Function ForaDoFiltro(ByVal nPorta As Short) As Boolean
+        Return Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta
+    End Function
+
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: informação e porta serial
     Public Sub MostraStatus(ByVal nPorta As Short, ByVal sMess As String)
-        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
-        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
+        If ForaDoFiltro(nPorta) Then Exit Sub
         Dim sCompleto As String
 
         ' A port of zero or less leaves out the port part; port 3 adds "(Porta 3)" after the time.
@@ -32,8 +36,7 @@ Module Module1
 
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: codigo de retorno, porta serial e mensagem
     Public Sub MostraRetorno(ByVal nPorta As Short, ByVal nRet As Integer, ByVal sTitulo As String)
-        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
-        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
+        If ForaDoFiltro(nPorta) Then Exit Sub
         Dim sCompleto, sRetInfo As String
         Dim BufRet As IntPtr
 
@@ -67,8 +70,7 @@ Module Module1
 
     ' Procedimento para atualizar caixa de texto Form1.memLog com timer de mensagens: codigo de retorno, porta serial e mensagem
     Public Sub MostraRetornoGSM(ByVal nPorta As Short, ByVal nRet As Integer, ByVal sTitulo As String)
-        ' Com uma porta em Filtrar pela porta, so entram as linhas dessa porta e as sem porta
-        If Form1.txtPortaFiltro.Text <> "" And nPorta > 0 And Val(Form1.txtPortaFiltro.Text) <> nPorta Then Exit Sub
+        If ForaDoFiltro(nPorta) Then Exit Sub
         Dim sCompleto, sRetInfo As String
         Dim BufRet As IntPtr
 
