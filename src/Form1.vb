@@ -90,9 +90,9 @@ Public Class Form1
         'para verificar se existe um modulo conectado.
         For i = 1 To totalPortas
             ' Configura a restricao do Voice-Over-Data quando o cliente é desligado (mensagem GSM de Bina)
-            Ret = vlib.ConfigGSMThread(Convert.ToInt16(txtPorta.Text), 6, 1)
+            Ret = vlib.ConfigGSMThread(i, 6, 1)
             If Ret <> 0 Then
-                MostraRetorno(Convert.ToInt16(txtPorta.Text), Ret, "ConfigGSMThread")
+                MostraRetorno(i, Ret, "ConfigGSMThread")
             End If
             ' Valida que o evento GSM_READY ainda não ocorreu para o canal em questao
             nFlagReady(i) = 0
@@ -305,7 +305,7 @@ Public Class Form1
         FreeHGlobal(pRet)
     End Sub
     ''' <summary>
-    ''' The 300-byte buffer belongs to this handler and is freed after the value is shown.
+    ''' The 300-byte buffer belongs to this handler and is freed once its text is read.
     ''' </summary>
     Private Sub vlib_OnGSMSignalQuality(ByVal sender As Object, ByVal e As AxvoicerlibLib._DvoicerlibEvents_OnGSMSignalQualityEvent) Handles vlib.OnGSMSignalQuality
         Dim Ret As Short
@@ -314,6 +314,7 @@ Public Class Form1
         pRet = AllocHGlobal(300)
         Ret = vlib.GSMGetSignalQuality(e.port, pRet)
         sRet = PtrToStringAnsi(pRet)
+        FreeHGlobal(pRet)
         If Ret <> 0 Then
             MostraRetornoGSM(e.port, Ret, "(OnGSMSignalQuality)")
         End If
@@ -321,7 +322,6 @@ Public Class Form1
         ' shown beside the dBm label. The buffer has to hold a bare integer; empty or other text
         ' makes Convert.ToInt16 throw.
         txtSignal.Text = (CType(-113 + (2 * Convert.ToInt16(sRet)), VariantType)).ToString()
-        FreeHGlobal(pRet)
     End Sub
 
     ''' <summary>

@@ -42,6 +42,8 @@ Public Class TestesBiblioteca
 
     <Fact>
     Public Sub CriaThread_PortaComSimFicaProntaESemSimNao()
+        ' O laco configura as suas portas, nao a da caixa: vazia, ela nao impede nenhuma
+        f.txtPorta.Text = ""
         Prepara("4")
         For porta As Integer = 1 To 3
             Assert.Matches("Inseriu SIM Card\r?\n.*\(OnGSMReady\) - Porta OK", Log(porta))
