@@ -321,7 +321,7 @@ Public Class Form1
         ' The reading becomes dBm as -113 + 2 × value, so a reading of 15 gives -113 + 30 = -83,
         ' shown beside the dBm label. The buffer has to hold a bare integer; empty or other text
         ' makes Convert.ToInt16 throw.
-        txtSignal.Text = (CType(-113 + (2 * Convert.ToInt16(sRet)), VariantType)).ToString()
+        txtSignal.Text = (-113 + (2 * Convert.ToInt16(sRet))).ToString()
     End Sub
 
     ''' <summary>
